@@ -110,6 +110,11 @@ Module Main
     Public DCNT, ERflg As Integer
 
     <STAThread>
+    Sub Main()
+        RunCalculation()
+    End Sub
+
+    <STAThread>
     Sub RunCalculation()
         Dim Buff, LineBuff, LineBuff1 As String, KuchoCnt, KuchoNo, TmptnCnt, BlockCnt, CHCNT, LCnt As Integer
         Dim tempstr1() As String
