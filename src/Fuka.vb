@@ -382,7 +382,7 @@ Module Fuka
                 ProcessInfo.ErrorDialog = True
                 ProcessInfo.ErrorDialogParentHandle = Form1.Handle
                 ProcessInfo.Verb = "Open"
-                ProcessInfo.WorkingDirectory = HerePath
+                ProcessInfo.WorkingDirectory = HerePath.TrimEnd("\"c)
                 ProcessInfo.WindowStyle = ProcessWindowStyle.Hidden
 
                 Process = Process.Start(ProcessInfo)
