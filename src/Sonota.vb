@@ -1499,7 +1499,7 @@ L33:
     ''' M.
     ''' </summary>
     Public Sub 冷凍冷蔵計算()
-        Dim R As Integer
+        Dim R As Integer = NEN
 
         If DBF < 2 Then
             On Error GoTo L0
