@@ -565,6 +565,7 @@ Module Main
             SW1.Close()
             'エネルギー集計プログラムのコール
             Call Syukei.エネルギー使用量集計()
+            If ERflg <> 0 Then Exit Sub
 
 
         Next e
