@@ -3,9 +3,8 @@
 Public Class SampleRunTests
     <Fact>
     Sub SampleRunFinishesBothCasesWithTheirTotals()
-        Dim repo = Path.GetFullPath(Path.Combine(Path.GetDirectoryName(GetType(Main).Assembly.Location), "..", "..", "..", ".."))
         ' timeout ends the whole process group, the program included, should a message box wait.
-        Dim info As New Diagnostics.ProcessStartInfo("timeout", "600 bash """ & Path.Combine(repo, "sample", "run.sh") & """") With {
+        Dim info As New Diagnostics.ProcessStartInfo("timeout", "600 bash """ & MachineEfficiencyTests.Sample("run.sh") & """") With {
             .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
         Dim stdout, stderr As String
         Using p = Diagnostics.Process.Start(info)
