@@ -46,6 +46,7 @@ Module Fuka
         Dim Ddc As Double
         Dim DCNT As Integer
         Dim ZK0(31, 12) As Integer
+        Dim ZKZ(,,) As Integer
         Dim NEN1 As Integer, NEN2 As Integer
         Dim KCF As Double
         Dim UNT As Integer
@@ -79,7 +80,7 @@ Module Fuka
         ' sums start at zero.
         ReDim TDAT(3, 24, 31, 21, NNC)
 
-        ReDim ZKITYO(NNC), Fcnt(NNC), ZW5S(NROOM, NNC), ZW5F(NROOM, NNC)
+        ReDim ZKITYO(NNC), Fcnt(NNC), ZW5S(NROOM, NNC), ZW5F(NROOM, NNC), ZKZ(31, 12, NNC)
 
         '-----------------
         For i = 1 To NNC
@@ -397,9 +398,10 @@ Module Fuka
 
                 ' While Result.dat is being opened, a failure jumps to label 20, which resumes the
                 ' same statement and so retries the open. Once ERcnt passes 100000, ERflg is set
-                ' and control goes to 9000, which logs the room and ends the run. ERcnt is not
-                ' reset between rooms. With DBF of 2 or more no handler is set here and the
+                ' and control goes to 9000, which logs the room and ends the run. ERcnt starts
+                ' at 0 for each room. With DBF of 2 or more no handler is set here and the
                 ' exception propagates.
+                ERcnt = 0
                 If DBF < 2 Then
                     On Error GoTo 20
                 End If
@@ -456,13 +458,13 @@ Module Fuka
                         End If
 
                         ' Ddc weights the first and last operating hours. Example: O_SB = 8.5 with
-                        ' M = 8 gives Ddc = 1 - (8 - 8.5) = 1.5, and O_SH = 17.5 with M = 18 gives
-                        ' 1 - (17.5 - 18) = 1.5. Only the first matching case applies.
+                        ' M = 8 gives Ddc = 1 + (8 - 8.5) = 0.5, and O_SH = 17.5 with M = 18 gives
+                        ' 1 + (17.5 - 18) = 0.5. Only the first matching case applies.
                         If M = VB_RoundDown(O_SB, 0) Then   '開始時刻
-                            Ddc = 1.0 - (M - O_SB)
+                            Ddc = 1.0 + (M - O_SB)
                         Else
                             If M = VB_RoundUp(O_SH, 0) Then '終了時刻
-                                Ddc = 1.0 - (O_SH - M)
+                                Ddc = 1.0 + (O_SH - M)
                             Else
                                 ' Example: ZONEN(1) = 8.5 and NINION = 1 pick hour Int(7.5) = 7,
                                 ' which gets Ddc = 1 + (7 - 7.5) = 0.5.
@@ -565,6 +567,13 @@ Module Fuka
 
                 '-----------------
 
+                ' Each room starts from its own marks: a day no range covers is season 2.
+                For P = 1 To 12
+                    For J5 = 1 To 31
+                        ZK0(J5, P) = 2
+                    Next J5
+                Next P
+
                 For i = 1 To 3
                     For j = 1 To 4 Step 2
                         If ZODNAM(j, i, WCK0, WOS) <> "" Then
@@ -647,6 +656,13 @@ Module Fuka
                         End If
                     Next j
                 Next i
+
+                ' The zone keeps the marks of its last room, which gate its peaks below.
+                For P = 1 To 12
+                    For J5 = 1 To 31
+                        ZKZ(J5, P, WOS) = ZK0(J5, P)
+                    Next J5
+                Next P
 
                 '-----------------
 
@@ -876,7 +892,7 @@ Module Fuka
 
                             ' Peak tests use a strict <, so ties keep the earliest month, day and
                             ' hour in loop order. A peak stays at month 0 while every load is 0.
-                            If ZK0(J5, P) = 1 Then
+                            If ZKZ(J5, P, WOS) = 1 Then
                                 If PK1(1) < RKH(M, J5, P) + RKS(M, J5, P) Then
                                     PK1(1) = RKH(M, J5, P) + RKS(M, J5, P)
                                     PK1DN(1) = P
@@ -900,7 +916,7 @@ Module Fuka
                                 End If
                             End If
 
-                            If ZK0(J5, P) = 3 Then
+                            If ZKZ(J5, P, WOS) = 3 Then
                                 If PK1(2) < KCS(M, J5, P) + KCH(M, J5, P) Then
                                     PK1(2) = KCS(M, J5, P) + KCH(M, J5, P)
                                     PK1DN(2) = P

@@ -81,6 +81,52 @@ Public Class FukaTests
     End Sub
 
     <Fact>
+    Sub HalfHourStartAndEndCountHalfTheirHours()
+        Dim dir = NewProject()
+        WriteCase(dir, "AREA      100", "AREA      50")
+        ' Both rooms run 8.5 to 17.5 on weekdays (ZONEN(1) and (2) of room j at 31 + 35 j).
+        Dim f = ReadSjis(dir & "Cal_Fuka_0.dat")
+        For j = 0 To 1
+            f(31 + 35 * j) = "8.5" : f(32 + 35 * j) = "17.5"
+        Next
+        WriteSjis(dir & "Cal_Fuka_0.dat", f)
+
+        Fuka.室内負荷計算()
+
+        Assert.Equal({1.8, 3.6, 1.8}, {8, 9, 18}.Select(Function(h) Math.Round(TDAT(2, h, 1, 8, 1), 4)))
+    End Sub
+
+    <Fact>
+    Sub EachRoomTakesItsOwnSeasonsAndEachZoneItsOwnPeaks()
+        Dim dir = NewProject()
+        DBF = 1
+        WriteCase(dir, "AREA      100", "AREA      100")
+        ' 5/1 at 35 C is hotter than 8/1 at 32 C.
+        WriteSjis(dir & "W2023.dat", Rec("-1", 12, 31, 40, 25).Concat(Rec("23", 5, 1, 35, 18)).Concat(Rec("23", 8, 1, 32, 18)).ToArray())
+        AirCond.気象データ読込み()
+        ' Zone 2 (RNUM 6) is a copy of zone 1 whose room 1 cools 5/1 to 7/31, holds 24 C in
+        ' season 2 and has 100 m3/h of ventilation (KANCD 1, Kanki(1, 8) = 1).
+        Dim f = ReadSjis(dir & "Cal_Fuka_0.dat").ToList()
+        Dim z2 = f.GetRange(2, 73)
+        z2(0) = "6" : z2(3) = "5/1" : z2(4) = "7/31" : z2(15) = "24" : z2(32) = "100" : z2(33) = "1"
+        f(0) = "2"
+        f.InsertRange(75, z2)
+        f(275) = "1"
+        WriteSjis(dir & "Cal_Fuka_0.dat", f.ToArray())
+        WriteSjis(dir & "HASP_0.dat", "NAME      1 ROOM-1 ", "AREA      100", "CONT", "NAME      2 ROOM-1 ", "AREA      100", "CONT")
+
+        Fuka.室内負荷計算()
+
+        Assert.Equal(0, ERflg)
+        ' Zone 2's room holds 26 C on 5/1 (season 1) and 24 C on 8/1, which no range of its covers.
+        Dim v = ReadSjis(dir & "KANKI ROOM_0_室1.csv").Skip(1).Select(Function(s) s.Split(","c)).ToArray()
+        Assert.Equal({"26", "24"}, {"5", "8"}.Select(Function(m) v.First(Function(r) r(0) = m)(6)))
+        ' Each zone's cooling peak lies in its own season 1.
+        Assert.Equal(8.0, Row(ReadSjis(dir & "ZFT_0_5.dat"), "　月")(0))
+        Assert.Equal(5.0, Row(ReadSjis(dir & "ZFT_0_6.dat"), "　月")(0))
+    End Sub
+
+    <Fact>
     Sub EngineRunWithoutResultEndsTheCase()
         Dim dir = NewProject()
         If File.Exists(HerePath & "Err_Fuka.txt") Then File.Delete(HerePath & "Err_Fuka.txt")
