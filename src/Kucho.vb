@@ -317,6 +317,13 @@ Module Kucho
             NTIME(3, NNNCH) = 0
             ITTX(NNNCH) = 0
 
+            ' A day no period covers counts as period 2.
+            For MO = 1 To 12
+                For DY = 1 To 31
+                    TBS(0, 0, DY, MO, NNNCH) = 2
+                Next
+            Next
+
             PDAT(0, NNCX) = NNNCH
             NSYSNO(NNNCH) = KIKINAM(NNCX)
             PDAT_G(0, NNNCH) = 1
@@ -384,7 +391,7 @@ Module Kucho
 
                 ' KIKAN(1..4, period) holds two start/end pairs of month/day text per period.
                 ' Each covered day gets the period number in TBS(0, 0, day, month). A later
-                ' period or zone overwrites an overlap, and a day no pair covers stays 0.
+                ' period or zone overwrites an overlap, and a day no pair covers stays 2.
                 For i = 1 To 3
                     For j = 1 To 4 Step 2
                         If KIKAN(j, i, NNNCH) <> "" Then
@@ -600,12 +607,14 @@ Module Kucho
                             Else
                                 ICH = 2
                             End If
-                            If PKS(3, ICH, NNNCH) < Math.Abs(ADAT2(0, k, j, i, NNNCH)) Then
-                                PKS(3, ICH, NNNCH) = Math.Abs(ADAT2(0, k, j, i, NNNCH))
-                                PKS_M(3, ICH, NNNCH) = i
-                                PKS_D(3, ICH, NNNCH) = j
-                                PKS_W(3, ICH, NNNCH) = TBS(3, k, j, i, NNNCH)
-                                PKS_H(3, ICH, NNNCH) = k
+                            If ICH = 1 And TBS(0, 0, j, i, NNNCH) = 1 Or ICH = 2 And TBS(0, 0, j, i, NNNCH) = 3 Then
+                                If PKS(3, ICH, NNNCH) < Math.Abs(ADAT2(0, k, j, i, NNNCH)) Then
+                                    PKS(3, ICH, NNNCH) = Math.Abs(ADAT2(0, k, j, i, NNNCH))
+                                    PKS_M(3, ICH, NNNCH) = i
+                                    PKS_D(3, ICH, NNNCH) = j
+                                    PKS_W(3, ICH, NNNCH) = TBS(3, k, j, i, NNNCH)
+                                    PKS_H(3, ICH, NNNCH) = k
+                                End If
                             End If
                             If PKG(3, ICH, NNNCH) < Math.Abs(ADAT2(0, k, j, i, NNNCH)) Then
                                 PKG(3, ICH, NNNCH) = Math.Abs(ADAT2(0, k, j, i, NNNCH))
@@ -796,7 +805,7 @@ NEXT_NNCX:
                             If NTIME(1, NNCX) <= NTIME(0, NNCX) Then
                                 If k >= NTIME(1, NNCX) And k <= NTIME(0, NNCX) Then NT1 = 1 Else NT1 = 0
                             Else
-                                If k >= NTIME(0, NNCX) Or k <= NTIME(1, NNCX) Then NT1 = 1 Else NT1 = 0
+                                If k >= NTIME(1, NNCX) Or k <= NTIME(0, NNCX) Then NT1 = 1 Else NT1 = 0
                             End If
                             If NT1 <> 0 Then
                                 DBO = GDB(k, j, i)
@@ -1447,9 +1456,9 @@ NEXT_DY:
                     For MO = 1 To 12
                         For DY = 1 To 31
                             For kti = 1 To 24
-                                ' NKOY still holds the zone from the last loop that set it, so
-                                ' this hour mask comes from that one zone for every unit.
-                                If TDAT(0, kti, DY, MO, NKOY) = 1 Then
+                                ' The group's hours: TBS(1) is set where any of its zones has
+                                ' a calculated hour.
+                                If TBS(1, kti, DY, MO, NNCX) <> 0 Then
                                     If ADAT(4, kti, DY, MO, NKK) >= 0 Then
                                         AET(0, kti, DY, MO, NKK) = ADAT(4, kti, DY, MO, NKK)
                                         AET(0, kti, DY, MO, 0) = AET(0, kti, DY, MO, 0) + ADAT(4, kti, DY, MO, NKK)
@@ -1536,6 +1545,7 @@ NEXT_DY:
         On Error GoTo 0
         Exit Sub
 Err1:
+        SR1.Close()
         Save_Err_Point(HerePath & "Err_Kucho.txt", CaseNam & " Cal_ESUM Visual Basic 実行エラーNo." & Err.Number & " " & Err.Description, 0, 0)
         ERflg = 1
     End Sub

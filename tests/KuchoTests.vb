@@ -28,4 +28,46 @@ Public Class KuchoTests
             For j = 1 To 3 : Assert.Equal(r.Kdat0A(j, u), r.Kdat0B(j, u), 9) : Next
         Next
     End Sub
+
+    <Fact>
+    Sub EachUnitCountsTheHoursOfItsOwnZones()
+        NewProject()
+        KuchoGlobals(2, 2)
+        KuchoDay(7, 1, 32, 15)
+        ' On 7/1 only zone 1, unit 1's, has results.
+        For h = 1 To 24 : TDAT(0, h, 1, 7, 2) = 0 : Next
+        TDAT(2, 10, 1, 7, 1) = 30
+        WriteKucho(0, 2, {1, 100, 100, 0, 0, 1}, {2, 100, 100, 0, 0, 2})
+        Kucho.空調運転計算()
+        Assert.Equal(0, ERflg)
+        Assert.Equal(30, AEY_D(0, 1), 9)
+    End Sub
+
+    <Fact>
+    Sub OvernightZoneRunsFromItsStartPastMidnightToItsEnd()
+        NewProject()
+        KuchoGlobals(1, 1)
+        KuchoDay(7, 1, 32, 15)
+        TDAT(2, 3, 1, 7, 1) = 7 : TDAT(2, 10, 1, 7, 1) = 30 : TDAT(2, 23, 1, 7, 1) = 5
+        WriteKucho(0, 1, {1, 100, 100, 0, 0, 1})
+        ' The zone runs 22 to 6: hours 22 to 24 and 1 to 6, all outside the day hours 8 to 18.
+        WriteSjis(ProjectPath & "Cal_Zone_0.dat", "1,1,1,22,6,0,0,100,1/1,12/31,,,26,26,50,50,,,,,0,0,0,0,,,,,0,0,0,0")
+        Kucho.空調運転計算()
+        Assert.Equal(0, ERflg)
+        Assert.Equal({0.0, 12.0}, {AEY_D(0, 1), AEY_N(0, 1)})
+    End Sub
+
+    <Fact>
+    Sub DayNoPeriodCoversRunsAsPeriodTwo()
+        NewProject()
+        KuchoGlobals(1, 1)
+        KuchoDay(7, 1, 32, 15)
+        TDAT(2, 10, 1, 7, 1) = 30
+        WriteKucho(0, 1, {1, 100, 100, 0, 0, 1})
+        ' Period 1 ends 6/30 and no period covers 7/1; period 2's mode 31 runs the unit.
+        WriteSjis(ProjectPath & "Cal_Zone_0.dat", "1,1,1,1,24,0,0,100,1/1,6/30,,,26,26,50,50,,,,,0,0,0,0,,,,,0,0,0,0")
+        Kucho.空調運転計算()
+        Assert.Equal(0, ERflg)
+        Assert.Equal(30, AEY_D(0, 1), 9)
+    End Sub
 End Class
