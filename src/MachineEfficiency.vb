@@ -318,9 +318,9 @@ NET30:
                 If XXQ <= 0 Then
                     機器効率 = 0.0#
                 Else
-                    ' With a single point, its entry is returned without using XXQ.
+                    ' With a single point, its value is returned without using XXQ.
                     If XX(2, 0, FFF, ICHAR) = "" Then               '排出量が内挿指定されていない場合
-                        機器効率 = Val(XX(1, 0, FFF, ICHAR))
+                        機器効率 = Val(XX(1, 1, FFF, ICHAR))
                         Exit Select
                     End If
                     ' Row 0 holds XXQ breakpoints, which must ascend, and row 1 holds the matching

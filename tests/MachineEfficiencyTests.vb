@@ -59,6 +59,19 @@ Public Class MachineEfficiencyTests
     End Sub
 
     <Fact>
+    Sub XqWithOnePointGivesItsValue()
+        ' AC-1's table cut to its one point: quantity 1, value 0.5.
+        Dim cop = ReadSjis(Sample("COP.dat"))
+        cop(25) = cop(25).Replace("XQ,0,1,", "XQ,1,,")
+        cop(27) = cop(27).Replace("XQ,0.2,1,", "XQ,0.5,,")
+        CopFile = ProjectPath & "COP.dat"
+        WriteSjis(CopFile, cop)
+        機器特性ファイル読込()
+        XXQ = 0.3
+        Assert.Equal(0.5, 機器効率(1, "XQ", 1, 1, 1))
+    End Sub
+
+    <Fact>
     Sub CoolingTowerOutletFromTable()
         Assert.Equal({30.0, 5.0}, {WBL(1), CTI(7)})
         Assert.Equal({"30", "35.2"}, {CTO(7, 0), CTO(7, 1)})
