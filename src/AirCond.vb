@@ -12,7 +12,7 @@ Module AirCond
             For I = 1 To 24
                 ' Stored as three digits with an offset of 500, in tenths. "523" gives 2.3 and
                 ' "480" gives -2.0.
-                GDB(I, IMM, IYY) = Val(Mid(SData, (I - 1) * 3 + 1, 3) - 500) / 10
+                GDB(I, IMM, IYY) = (Val(Mid(SData, (I - 1) * 3 + 1, 3)) - 500) / 10
             Next
             SData = SR3.ReadLine()
             For I = 1 To 24
@@ -37,7 +37,7 @@ Module AirCond
                 ' read second.
                 If IYY >= 1 And IYY <= 3 Then
                     For I = 1 To 24
-                        GDB(I, IMM, IYY) = Val(Mid(SData, (I - 1) * 3 + 1, 3) - 500) / 10
+                        GDB(I, IMM, IYY) = (Val(Mid(SData, (I - 1) * 3 + 1, 3)) - 500) / 10
                     Next
                 End If
                 ' This line is read even when the record is skipped, so every record still takes
@@ -167,12 +167,12 @@ Module AirCond
                 PSW = PW / XA0
                 X1 = HumidityRatioFromPressure(PSW)
                 ' The fitted dew-point curve is used only for X1 from 0.001 to 0.035. Outside that
-                ' range the saturation curve is bisected, over water from 40 to 100 and over ice
+                ' range the saturation curve is bisected, over water from 30 to 100 and over ice
                 ' from -50 to -15.
                 If X1 >= 0.001 And X1 <= 0.035 Then
                     TB = DewPointFromVaporPressure(X1)
                 ElseIf X1 > 0.035 Then
-                    TW = 40
+                    TW = 30
                     TA = 100
                     Do
                         TB = (TW + TA) / 2

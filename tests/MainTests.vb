@@ -70,4 +70,12 @@ Public Class PsychrometricTests
             Assert.InRange(GetPsychrometricValue("WDX", t, x), t - 0.05, t + 0.05)
         Next
     End Sub
+
+    <Fact>
+    Sub DryBulbFromSaturatedHumidityInFittedRangeAndAboveIt()
+        For Each t In {20.0, 36.0}
+            Dim x = GetPsychrometricValue("XDR", t, 1.0)
+            Assert.InRange(GetPsychrometricValue("DXR", x, 1.0), t - 0.05, t + 0.05)
+        Next
+    End Sub
 End Class
