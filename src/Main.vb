@@ -256,7 +256,7 @@ Module Main
                 Next j
             Next i
 
-            SW1.Close()
+            SR1.Close()
 
             ' The first blocks are skipped at 10 and 21 lines each. Their counts must still match
             ' the file, or the 100-line blocks after them are misaligned.
@@ -288,7 +288,7 @@ Module Main
                 Ndat_0(3, i) = DX(5)
             Next i
 
-            SW1.Close()
+            SR1.Close()
         End If
         For e = 1 To CaseCount
             CaseNo = CaseNum(e)

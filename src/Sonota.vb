@@ -288,8 +288,10 @@ Module Sonota
 
         On Error GoTo 0
         Exit Sub
-' Appends one line to Err_Sonota.txt and sets ERflg. No result file is written for this part.
+' Closes the input, appends one line to Err_Sonota.txt and sets ERflg. No result file is
+' written for this part.
 L0:
+        SR1.Close()
         SW2 = New System.IO.StreamWriter(HerePath & "Err_Sonota.txt", True, System.Text.Encoding.GetEncoding("Shift-JIS"))
         SW2.WriteLine(CaseNam & " 照明ｺﾝｾﾝﾄ,照明コンセント計算" & ",Cal_ESUM Visual Basic 実行エラーNo." & CStr(Err.Number) & " " & Err.Description & ",0,0")
         SW2.Close()
@@ -650,6 +652,7 @@ L0:
         On Error GoTo 0
         Exit Sub
 L0:
+        SR1.Close()
         SW2 = New System.IO.StreamWriter(HerePath & "Err_Sonota.txt", True, System.Text.Encoding.GetEncoding("Shift-JIS"))
         SW2.WriteLine(CaseNam & " 換気,換気計算" & ",Cal_ESUM Visual Basic 実行エラーNo." & CStr(Err.Number) & " " & Err.Description & ",0,0")
         SW2.Close()
@@ -1099,6 +1102,7 @@ L0:
         On Error GoTo 0
         Exit Sub
 L73:
+        SR1.Close()
         SW2 = New System.IO.StreamWriter(HerePath & "Err_Sonota.txt", True, System.Text.Encoding.GetEncoding("Shift-JIS"))
         SW2.WriteLine(CaseNam & " 給湯,給湯計算" & ",Cal_ESUM Visual Basic 実行エラーNo." & CStr(Err.Number) & " " & Err.Description & ",0,0")
         SW2.Close()
@@ -1488,6 +1492,7 @@ L73:
         On Error GoTo 0
         Exit Sub
 L33:
+        SR1.Close()
         SW2 = New System.IO.StreamWriter(HerePath & "Err_Sonota.txt", True, System.Text.Encoding.GetEncoding("Shift-JIS"))
         SW2.WriteLine(CaseNam & " 調理,調理計算" & ",Cal_ESUM Visual Basic 実行エラーNo." & CStr(Err.Number) & " " & Err.Description & ",0,0")
         SW2.Close()
@@ -1724,6 +1729,7 @@ L33:
         On Error GoTo 0
         Exit Sub
 L0:
+        SR1.Close()
         SW2 = New System.IO.StreamWriter(HerePath & "Err_Sonota.txt", True, System.Text.Encoding.GetEncoding("Shift-JIS"))
         SW2.WriteLine(CaseNam & " 冷凍冷蔵,冷凍冷蔵計算" & ",Cal_ESUM Visual Basic 実行エラーNo." & CStr(Err.Number) & " " & Err.Description & ",0,0")
         SW2.Close()
@@ -1908,6 +1914,7 @@ L0:
         On Error GoTo 0
         Exit Sub
 L0:
+        SR1.Close()
         SW2 = New System.IO.StreamWriter(HerePath & "Err_Sonota.txt", True, System.Text.Encoding.GetEncoding("Shift-JIS"))
         SW2.WriteLine(CaseNam & " 昇降機,昇降機計算" & ",Cal_ESUM Visual Basic 実行エラーNo." & CStr(Err.Number) & " " & Err.Description & ",0,0")
         SW2.Close()
@@ -2005,6 +2012,7 @@ L0:
         On Error GoTo 0
         Exit Sub
 L0:
+        SR1.Close()
         SW2 = New System.IO.StreamWriter(HerePath & "Err_Sonota.txt", True, System.Text.Encoding.GetEncoding("Shift-JIS"))
         SW2.WriteLine(CaseNam & " 給排水,給排水計算" & ",Cal_ESUM Visual Basic 実行エラーNo." & CStr(Err.Number) & " " & Err.Description & ",0,0")
         SW2.Close()
@@ -2109,6 +2117,7 @@ L0:
         On Error GoTo 0
         Exit Sub
 L0:
+        SR1.Close()
         SW2 = New System.IO.StreamWriter(HerePath & "Err_Sonota.txt", True, System.Text.Encoding.GetEncoding("Shift-JIS"))
         SW2.WriteLine(CaseNam & " 自動販売機,自動販売機計算" & ",Cal_ESUM Visual Basic 実行エラーNo." & CStr(Err.Number) & " " & Err.Description & ",0,0")
         SW2.Close()
@@ -2195,6 +2204,7 @@ L0:
         On Error GoTo 0
         Exit Sub
 L0:
+        SR1.Close()
         SW2 = New System.IO.StreamWriter(HerePath & "Err_Sonota.txt", True, System.Text.Encoding.GetEncoding("Shift-JIS"))
         SW2.WriteLine(CaseNam & " トランス損失,トランス損失計算" & ",Cal_ESUM Visual Basic 実行エラーNo." & CStr(Err.Number) & " " & Err.Description & ",0,0")
         SW2.Close()
