@@ -84,11 +84,11 @@ Module AirCond
             Case "PSI"
                 FPSY0 = PSIF(P1) : GoTo Final
             Case "DPF", "DPX"
-                FPSY0 = DewPointFromVaporPressure(P1 / 1000) : GoTo Final
+                FPSY0 = DewPointFromHumidityRatio(P1 / 1000) : GoTo Final
             Case "DPH", "DHF"
-                FPSY0 = DryBulbFromHumidityRatio(P1) : GoTo Final
+                FPSY0 = SaturationTemperatureFromEnthalpy(P1) : GoTo Final
             Case "XSF"
-                FPSY0 = SublimationPressure(P1) : GoTo Final
+                FPSY0 = SaturatedHumidityRatio(P1) : GoTo Final
             Case "XHF"
                 FPSY0 = HumidityRatioFromEnthalpy(P1) : GoTo Final
             Case "RDX", "RXD"
@@ -119,7 +119,7 @@ Module AirCond
                     End If
                 Else
                     If (P1 >= -5 And P1 <= 30) Then
-                        TW = DryBulbFromHumidityRatio(P1)
+                        TW = SaturationTemperatureFromEnthalpy(P1)
                         If TW >= 0 Then
                             PSW = SaturationPressureWater(TW)
                         Else
@@ -170,7 +170,7 @@ Module AirCond
                 ' range the saturation curve is bisected, over water from 30 to 100 and over ice
                 ' from -50 to -15.
                 If X1 >= 0.001 And X1 <= 0.035 Then
-                    TB = DewPointFromVaporPressure(X1)
+                    TB = DewPointFromHumidityRatio(X1)
                 ElseIf X1 > 0.035 Then
                     TW = 30
                     TA = 100
@@ -208,7 +208,7 @@ Module AirCond
                 ' The fitted wet-bulb formula covers 0 to 35 degrees. Outside that range the
                 ' wet-bulb is bisected until the enthalpies agree within 0.005.
                 If P1 >= 0 And P1 <= 35 Then
-                    TB = WetBulbFromHumidityRatio(HX, XA0)
+                    TB = WetBulbFromEnthalpyAndHumidity(HX, XA0)
                 Else
                     If P1 > 35 Then
                         TW = 12
@@ -286,7 +286,7 @@ Final:
         ' This is the derivative of the exponent in SaturationVaporPressure, so aa*ab is
         ' d(aa)/dTT. Each coefficient is the matching power times a coefficient there, for example
         ' 5*6.18145E-12 = 3.090725E-11.
-        Dim ab As Double = SaturationCorrectionFactor(TT)
+        Dim ab As Double = SaturationPressureLogSlope(TT)
         Dim ac As Double = 597.3 + 0.441 * TT
         Dim ad As Double = 760 - aa
         ' The numerator over ad squared is the derivative of aa*ac/ad with respect to TT, because
@@ -320,14 +320,14 @@ Final:
 
     '=================================================
     '@param T [℃]
-    Function SublimationPressure(T As Double) As Double
-        SublimationPressure = Math.Exp((((2.406163E-09 * T + 1.404653E-06) * T - 0.0002874346) * T + 0.07788766) * T - 5.580079 - 0.00487304 * Math.Abs(T))
+    Function SaturatedHumidityRatio(T As Double) As Double
+        SaturatedHumidityRatio = Math.Exp((((2.406163E-09 * T + 1.404653E-06) * T - 0.0002874346) * T + 0.07788766) * T - 5.580079 - 0.00487304 * Math.Abs(T))
     End Function
 
 
-    Function DewPointFromVaporPressure(X As Double) As Double
+    Function DewPointFromHumidityRatio(X As Double) As Double
         ' X must be positive for Math.Log. The Abs term changes the slope where Log(X) = -5.58015.
-        DewPointFromVaporPressure = (((((-0.004687738 * Math.Log(X) - 0.1346113) * Math.Log(X) - 1.461462) * Math.Log(X) - 6.833415) * Math.Log(X) + 2.348375) * Math.Log(X) + 77.10049) + 0.8045291 * Math.Abs(Math.Log(X) + 5.58015)
+        DewPointFromHumidityRatio = (((((-0.004687738 * Math.Log(X) - 0.1346113) * Math.Log(X) - 1.461462) * Math.Log(X) - 6.833415) * Math.Log(X) + 2.348375) * Math.Log(X) + 77.10049) + 0.8045291 * Math.Abs(Math.Log(X) + 5.58015)
     End Function
 
 
@@ -337,12 +337,12 @@ Final:
         HumidityRatioFromEnthalpy = ((((((2.459968E-12 * H - 2.183127E-10) * H + 7.038115E-09) * H - 8.6408E-08) * H - 5.057367E-07) * H + 3.98394E-05) * H + 0.0005312099) * H + 0.002379099 - 2.549837E-05 * Math.Abs(H - 2.253)
     End Function
 
-    Function DryBulbFromHumidityRatio(H As Double) As Double
-        DryBulbFromHumidityRatio = ((((((-3.175591E-09 * H + 3.111007E-07) * H - 1.128194E-05) * H + 0.0001571532) * H + 0.001196161) * H - 0.09913627) * H + 2.83559) * H - 5.902498 + 0.06304323 * Math.Abs(H - 2.253)
+    Function SaturationTemperatureFromEnthalpy(H As Double) As Double
+        SaturationTemperatureFromEnthalpy = ((((((-3.175591E-09 * H + 3.111007E-07) * H - 1.128194E-05) * H + 0.0001571532) * H + 0.001196161) * H - 0.09913627) * H + 2.83559) * H - 5.902498 + 0.06304323 * Math.Abs(H - 2.253)
     End Function
 
-    Function WetBulbFromHumidityRatio(H As Double, X As Double) As Double
-        WetBulbFromHumidityRatio = (((((2.766601E-07 * H - 4.048901E-05) * H + 0.002586479) * H - 0.09921376) * H + 2.897049) * H - 6.0524) / (1 + X * ((((1.107358E-06 * H - 0.0001433037) * H + 0.00733756) * H - 0.1948023) * H + 2.887669))
+    Function WetBulbFromEnthalpyAndHumidity(H As Double, X As Double) As Double
+        WetBulbFromEnthalpyAndHumidity = (((((2.766601E-07 * H - 4.048901E-05) * H + 0.002586479) * H - 0.09921376) * H + 2.897049) * H - 6.0524) / (1 + X * ((((1.107358E-06 * H - 0.0001433037) * H + 0.00733756) * H - 0.1948023) * H + 2.887669))
     End Function
 
     Function DryBulbFromEnthalpyRatio(H As Double, R As Double) As Double
@@ -389,7 +389,7 @@ Final:
         Return Math.Exp(((((6.18145E-12 * T - 3.429809E-09) * T + 1.113417E-06) * T - 0.0002986334) * T + 0.07265429) * T - 5.111336) * 760
     End Function
 
-    Function SaturationCorrectionFactor(T As Double) As Double
+    Function SaturationPressureLogSlope(T As Double) As Double
         Return (((3.090725E-11 * T - 1.3719236E-08) * T + 3.340251E-06) * T - 0.0005972668) * T + 0.07265429
     End Function
 End Module
