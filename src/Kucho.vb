@@ -59,10 +59,10 @@ Module Kucho
 
         SR1 = New System.IO.StreamReader(ProjectPath & "Cal_Kucho_" & CaseNo & ".dat", System.Text.Encoding.GetEncoding("Shift-JIS"))
 
-        ' The header counts use Val, so a blank line reads 0. The CDbl and CInt reads below
+        ' The header counts use Val, so a blank line reads 0. The reads below without Val
         ' throw on blank or non-numeric lines.
-        KCNT = CInt(Val(SR1.ReadLine))
-        NYCNT = CInt(Val(SR1.ReadLine))
+        KCNT = Val(SR1.ReadLine)
+        NYCNT = Val(SR1.ReadLine)
 
         ' Last index 0 of ADAT and AET holds the sum over all units; the units themselves run
         ' 1 to KCNT.
@@ -105,12 +105,12 @@ Module Kucho
         ' Lines are read by position, so the file order must be exact: IS1, two names, IPRW,
         ' columns 1 to 60, 12 monthly values, BN, ZN, FN, RN, TEIKI_A and FCHR.
         For i = 1 To KCNT
-            IS1(i) = CInt(Val(SR1.ReadLine))
+            IS1(i) = Val(SR1.ReadLine)
             KIKINAM(i) = SR1.ReadLine()
             KIKINAM0(i) = SR1.ReadLine()
-            IPRW(i) = CInt(Val(SR1.ReadLine))
+            IPRW(i) = Val(SR1.ReadLine)
             For j = 1 To 60
-                PDAT(j, i) = CDbl(SR1.ReadLine())
+                PDAT(j, i) = SR1.ReadLine()
             Next
 
             ' Cases other than 0 replace -999 in columns 4, 5 and 60 with values from Kdat_0.
@@ -123,21 +123,21 @@ Module Kucho
             End If
 
             For j = 1 To 12
-                QC(j, i) = CDbl(SR1.ReadLine())
+                QC(j, i) = SR1.ReadLine()
             Next
             ' Each total is the per-unit value times the column 60 multiplier; -999 in either
             ' keeps the total unknown.
             If PDAT(10, i) = -999 Or PDAT(60, i) = -999 Then FANQ(i) = -999 Else FANQ(i) = PDAT(10, i) * PDAT(60, i)
             If PDAT(11, i) = -999 Or PDAT(60, i) = -999 Then FANW(i) = -999 Else FANW(i) = PDAT(11, i) * PDAT(60, i)
-            BN(i) = CInt(SR1.ReadLine)
-            ZN(i) = CInt(SR1.ReadLine)
-            FN(i) = CInt(SR1.ReadLine)
-            RN(i) = CInt(SR1.ReadLine)
+            BN(i) = SR1.ReadLine
+            ZN(i) = SR1.ReadLine
+            FN(i) = SR1.ReadLine
+            RN(i) = SR1.ReadLine
             TEIKI_A(i) = SR1.ReadLine
-            FCHR(i) = CDbl(SR1.ReadLine)
+            FCHR(i) = SR1.ReadLine
         Next
 
-        XM2C = CInt(Val(SR1.ReadLine))
+        XM2C = Val(SR1.ReadLine)
 
         NO_N = Val(SR1.ReadLine)
         NO_R = Val(SR1.ReadLine)
@@ -165,7 +165,7 @@ Module Kucho
             ' The zone number must lie within 0 to NYCNT, and a repeated number overwrites the
             ' earlier line. Each line needs 32 fields: 8 leading ones, then 8 for each of
             ' three periods.
-            NKOY = CInt(Val(NSTR(0)))
+            NKOY = Val(NSTR(0))
             HRE(1, NKOY) = Val(NSTR(1))
             HRE(2, NKOY) = Val(NSTR(2))
             WRE(1, NKOY) = Val(NSTR(3))
@@ -347,7 +347,7 @@ Module Kucho
             Next
 
             For NDT = 1 To NDCNTX
-                NKOY = CInt(Val(DATAX(NDT)))
+                NKOY = Val(DATAX(NDT))
                 If PDAT(55, NNCX) = 1 And PDAT(56, NNCX) = 1 Then
                     HOUR_ON = 3
                 Else
@@ -366,13 +366,13 @@ Module Kucho
                 ' latest ends (rounded up). Example: starts of 8.5 and 7 give 7; ends of 18.2
                 ' and 17 give 19.
                 If NTIME(1, NNNCH) > WRE(1, NKOY) Then
-                    NTIME(1, NNNCH) = CInt(Int(WRE(1, NKOY)))
+                    NTIME(1, NNNCH) = Int(WRE(1, NKOY))
                 End If
                 If NTIME(2, NNNCH) < WRE(2, NKOY) Then
-                    NTIME(2, NNNCH) = CInt(Math.Ceiling(WRE(2, NKOY)))
+                    NTIME(2, NNNCH) = Math.Ceiling(WRE(2, NKOY))
                 End If
                 If NTIME(3, NNNCH) < WRE(3, NKOY) Then
-                    NTIME(3, NNNCH) = CInt(Math.Ceiling(WRE(3, NKOY)))
+                    NTIME(3, NNNCH) = Math.Ceiling(WRE(3, NKOY))
                 End If
 
                 ' These are overwritten for each zone in the list. The group therefore ends up
@@ -400,7 +400,7 @@ Module Kucho
                             ' nothing is marked.
                             If Month(CDate(KIKAN(j, i, NNNCH))) <= Month(CDate(KIKAN(j + 1, i, NNNCH))) Then
                                 If Yflg = 0 Then
-                                    NN = CInt(DateDiff(DateInterval.Day, DateValue(NEN & "/" & KIKAN(j, i, NNNCH)), DateValue(NEN & "/" & KIKAN(j + 1, i, NNNCH))))
+                                    NN = DateDiff(DateInterval.Day, DateValue(NEN & "/" & KIKAN(j, i, NNNCH)), DateValue(NEN & "/" & KIKAN(j + 1, i, NNNCH)))
                                     For k = 0 To NN
                                         MO = Month(DateAdd(DateInterval.Day, k, DateValue(NEN & "/" & KIKAN(j, i, NNNCH))))
                                         DY = Microsoft.VisualBasic.DateAndTime.Day(DateAdd(DateInterval.Day, k, DateValue(NEN & "/" & KIKAN(j, i, NNNCH))))
@@ -412,7 +412,7 @@ Module Kucho
                                     If Month(CDate(KIKAN(j, i, NNNCH))) <= 3 Then Y = NEN + 1 Else Y = NEN
                                     If Month(CDate(KIKAN(j + 1, i, NNNCH))) <= 3 Then Y2 = NEN + 1 Else Y2 = NEN
                                     If Y <= Y2 Then
-                                        NN = CInt(DateDiff(DateInterval.Day, DateValue(Y & "/" & KIKAN(j, i, NNNCH)), DateValue(Y2 & "/" & KIKAN(j + 1, i, NNNCH))))
+                                        NN = DateDiff(DateInterval.Day, DateValue(Y & "/" & KIKAN(j, i, NNNCH)), DateValue(Y2 & "/" & KIKAN(j + 1, i, NNNCH)))
                                         For k = 0 To NN
                                             MO = Month(DateAdd(DateInterval.Day, k, DateValue(Y & "/" & KIKAN(j, i, NNNCH))))
                                             DY = Microsoft.VisualBasic.DateAndTime.Day(DateAdd(DateInterval.Day, k, DateValue(Y & "/" & KIKAN(j, i, NNNCH))))
@@ -423,13 +423,13 @@ Module Kucho
                                         ' later is split into start to 3/31 of NEN + 1 and 4/1
                                         ' to end of NEN. Example: 2/1 to 5/31 marks February
                                         ' to May.
-                                        NN = CInt(DateDiff(DateInterval.Day, DateValue(Y & "/" & KIKAN(j, i, NNNCH)), DateValue(Y & "/3/31")))
+                                        NN = DateDiff(DateInterval.Day, DateValue(Y & "/" & KIKAN(j, i, NNNCH)), DateValue(Y & "/3/31"))
                                         For k = 0 To NN
                                             MO = Month(DateAdd(DateInterval.Day, k, DateValue(Y & "/" & KIKAN(j, i, NNNCH))))
                                             DY = Microsoft.VisualBasic.DateAndTime.Day(DateAdd(DateInterval.Day, k, DateValue(Y & "/" & KIKAN(j, i, NNNCH))))
                                             TBS(0, 0, DY, MO, NNNCH) = i
                                         Next
-                                        NN = CInt(DateDiff(DateInterval.Day, DateValue(Y2 & "/4/1"), DateValue(Y2 & "/" & KIKAN(j + 1, i, NNNCH))))
+                                        NN = DateDiff(DateInterval.Day, DateValue(Y2 & "/4/1"), DateValue(Y2 & "/" & KIKAN(j + 1, i, NNNCH)))
                                         For k = 0 To NN
                                             MO = Month(DateAdd(DateInterval.Day, k, DateValue(Y2 & "/4/1")))
                                             DY = Microsoft.VisualBasic.DateAndTime.Day(DateAdd(DateInterval.Day, k, DateValue(Y2 & "/4/1")))
@@ -441,7 +441,7 @@ Module Kucho
                                 ' A start month after the end month wraps the new year: start
                                 ' to 12/31, then 1/1 to end. Example: 11/1 to 3/31 marks
                                 ' November to March.
-                                NN = CInt(DateDiff(DateInterval.Day, DateValue(NEN & "/" & KIKAN(j, i, NNNCH)), DateValue(NEN & "/12/31")))
+                                NN = DateDiff(DateInterval.Day, DateValue(NEN & "/" & KIKAN(j, i, NNNCH)), DateValue(NEN & "/12/31"))
                                 For k = 0 To NN
                                     MO = Month(DateAdd(DateInterval.Day, k, DateValue(NEN & "/" & KIKAN(j, i, NNNCH))))
                                     DY = Microsoft.VisualBasic.DateAndTime.Day(DateAdd(DateInterval.Day, k, DateValue(NEN & "/" & KIKAN(j, i, NNNCH))))
@@ -452,7 +452,7 @@ Module Kucho
                                 Else
                                     Y = NEN + 1
                                 End If
-                                NN = CInt(DateDiff(DateInterval.Day, DateValue(Y & "/1/1"), DateValue(Y & "/" & KIKAN(j + 1, i, NNNCH))))
+                                NN = DateDiff(DateInterval.Day, DateValue(Y & "/1/1"), DateValue(Y & "/" & KIKAN(j + 1, i, NNNCH)))
                                 For k = 0 To NN
                                     MO = Month(DateAdd(DateInterval.Day, k, DateValue(Y & "/1/1")))
                                     DY = Microsoft.VisualBasic.DateAndTime.Day(DateAdd(DateInterval.Day, k, DateValue(Y & "/1/1")))
@@ -474,7 +474,7 @@ Module Kucho
                             ' day type, and TDAT(2) and TDAT(3) are the two load parts, each
                             ' scaled by Fcnt.
                             If TDAT(0, kti, DY, MO, NKOY) = 1 Then
-                                I_1 = CInt(TDAT(1, kti, DY, MO, NKOY))
+                                I_1 = TDAT(1, kti, DY, MO, NKOY)
                                 TBS(1, kti, DY, MO, NNNCH) = MO
                                 TBS(2, kti, DY, MO, NNNCH) = DY
                                 TBS(3, kti, DY, MO, NNNCH) = I_1
@@ -659,23 +659,23 @@ NEXT_NNCX:
             ' OAQ_S and OAQ_M are recalculated only when the group's first unit has -999 in
             ' column 17. Otherwise they keep the values the previous group left, which is 0
             ' for the first group.
-            If PDAT(17, CInt(PDAT_G(1, NNCX))) = -999 Then
+            If PDAT(17, PDAT_G(1, NNCX)) = -999 Then
                 Commadata(NSYSNO(NNCX))
                 AREA_T = 0
                 For i = 1 To DCNT
-                    NKOY = CInt(Val(DATA(i)))
+                    NKOY = Val(DATA(i))
                     AREA_T += GX3(NKOY)
                 Next
                 ' Example: zones with GX3 of 120 and 80 and a column 50 of 5 give OAQ_S =
                 ' 1000.
-                OAQ_S = AREA_T * PDAT(50, CInt(PDAT_G(1, NNCX)))
+                OAQ_S = AREA_T * PDAT(50, PDAT_G(1, NNCX))
                 OAQ_M = AREA_T * FACX
             End If
             KNOLIST = ""
             For NKK = 1 To KCNT
                 If PDAT(0, NKK) = NNCX Then
                     If KNOLIST = "" Then
-                        KNOLIST = CStr(NKK)
+                        KNOLIST = NKK
                     Else
                         KNOLIST = KNOLIST & "," & NKK
                     End If
@@ -755,7 +755,7 @@ NEXT_NNCX:
             For NKK = 1 To KCNT
                 If PDAT(0, NKK) = NNCX Then
                     If KNOLIST = "" Then
-                        KNOLIST = CStr(NKK)
+                        KNOLIST = NKK
                     Else
                         KNOLIST = KNOLIST & "," & NKK
                     End If
@@ -824,8 +824,8 @@ NEXT_NNCX:
                                         ' The ones digit (Mod 10) is the run-time mode and the
                                         ' tens digit (\ 10) the load mode of period column 21,
                                         ' 31 or 41.
-                                        NOPM = CInt(PDAT(TBS(0, 0, j, i, NNCX) * 10 + 11, NKK) Mod 10)
-                                        NOPL = CInt(PDAT(TBS(0, 0, j, i, NNCX) * 10 + 11, NKK) \ 10)
+                                        NOPM = PDAT(TBS(0, 0, j, i, NNCX) * 10 + 11, NKK) Mod 10
+                                        NOPL = PDAT(TBS(0, 0, j, i, NNCX) * 10 + 11, NKK) \ 10
                                         If NOPL = 2 Then
                                             NCS = 5
                                         Else
@@ -833,7 +833,7 @@ NEXT_NNCX:
                                         End If
                                     End If
                                 Next
-                                NUNIT = CInt(PDAT_G(0, NNCX))
+                                NUNIT = PDAT_G(0, NNCX)
                                 QCAP_T = PDAT_G(NCS, NNCX)
                                 If k >= DTIME(1) And k <= DTIME(2) Then
                                     NDN = 0
@@ -842,7 +842,7 @@ NEXT_NNCX:
                                 End If
                                 For NKK = 1 To KCNT
                                     If PDAT(0, NKK) = NNCX Then
-                                        NOPM = CInt(PDAT(TBS(0, 0, j, i, NNCX) * 10 + 11, NKK) Mod 10)
+                                        NOPM = PDAT(TBS(0, 0, j, i, NNCX) * 10 + 11, NKK) Mod 10
                                         ' Ones digit 0 is always off. Digits 2 and 5 are off
                                         ' outside DTIME(1) to DTIME(2), and 3 and 6 are off
                                         ' inside it. Off units leave NUNIT and QCAP_T so the
@@ -865,11 +865,11 @@ NEXT_NNCX:
                                         Continue For
                                     End If
                                     If PDAT(0, NKK) = NNCX Then
-                                        NOPM = CInt(PDAT(TBS(0, 0, j, i, NNCX) * 10 + 11, NKK) Mod 10)
+                                        NOPM = PDAT(TBS(0, 0, j, i, NNCX) * 10 + 11, NKK) Mod 10
                                         If NOPM = 0 Or NOPM = 2 And NDN = 1 Or NOPM = 3 And NDN = 0 Or NOPM = 5 And NDN = 1 Or NOPM = 6 And NDN = 0 Then
                                             Continue For
                                         End If
-                                        NOPL = CInt(PDAT(TBS(0, 0, j, i, NNCX) * 10 + 11, NKK) \ 10)
+                                        NOPL = PDAT(TBS(0, 0, j, i, NNCX) * 10 + 11, NKK) \ 10
                                         If NOPL = 2 Then
                                             NCS = 5
                                         Else
@@ -1167,12 +1167,12 @@ NEXT_DY:
                             ' Multiplier = ceiling(peak / per-unit capacity * 1.5), taking the
                             ' larger of cooling and heating. Example: a peak of 130 at 50 each
                             ' gives 4.
-                            NDAI1 = CInt(Math.Ceiling(PKV(4, 1, NKK) / PDAT(4, NKK) * 1.5))
+                            NDAI1 = Math.Ceiling(PKV(4, 1, NKK) / PDAT(4, NKK) * 1.5)
                         Else
                             NDAI1 = 0
                         End If
                         If PDAT(5, NKK) > 0 Then
-                            NDAI2 = CInt(Math.Ceiling(PKV(4, 2, NKK) / PDAT(5, NKK) * 1.5))
+                            NDAI2 = Math.Ceiling(PKV(4, 2, NKK) / PDAT(5, NKK) * 1.5)
                         Else
                             NDAI2 = 0
                         End If
@@ -1341,7 +1341,7 @@ NEXT_DY:
 
                         SW1.WriteLine("月,室内負荷(冷房)昼,夜,室内負荷(暖房)昼,夜, ファン発熱(冷房)昼,夜,ファン発熱(暖房)昼,夜, 外気負荷(冷房)昼,夜,外気負荷(暖房)昼,夜, 空調負荷(冷房)昼,夜,空調負荷(暖房)昼,夜, ﾌｧﾝ風量(冷房)昼,夜,ﾌｧﾝ風量(暖房)昼,夜, ﾌｧﾝ動力(冷房)昼,夜,ﾌｧﾝ動力(暖房)昼,夜, ﾎﾟﾝﾌﾟ流量(冷房)昼,夜,ﾎﾟﾝﾌﾟ流量(暖房)昼,夜, 外気負荷熱交換率(冷房)昼,夜,外気負荷熱交換率(暖房)昼,夜, 全熱交換器動力(冷房)昼,夜,全熱交換器動力(暖房)昼,夜, ﾌｧﾝ未処理(冷房)昼,夜, ﾌｧﾝ未処理(暖房)昼,夜, 空調未処理(冷房)昼,夜, 空調未処理(暖房), 空調能力不足(冷房)昼,夜, 空調能力不足(暖房)昼,夜, 加湿負荷昼,夜")
                         For i = 1 To 12
-                            STRX = CStr(i)
+                            STRX = i
                             For NA = 1 To 10
                                 STRX = STRX & "," & MSUM(1, 0, NA, i, NKK) & "," & MSUM(1, 1, NA, i, NKK) & "," & MSUM(2, 0, NA, i, NKK) & "," & MSUM(2, 1, NA, i, NKK)
                             Next
@@ -1353,7 +1353,7 @@ NEXT_DY:
 
                         SW1.WriteLine("月,室内負荷発生時間昼,夜, ファン発熱発生時間昼,夜, 外気負荷発生時間昼,夜, 空調負荷発生時間昼,夜, ﾌｧﾝ風量発生時間昼,夜, ﾌｧﾝ動力生時間昼,夜, ﾎﾟﾝﾌﾟ流量発生時間昼,夜, 外気負荷熱交換率発生時間昼,夜, 外気負荷熱交換率(暖房)昼,夜, 全熱交換器発生時間昼,夜, ﾌｧﾝ未処理発生時間(冷房)昼,夜, 空調未処理発生時間(冷房)昼,夜, 空調未処理発生時間(暖房), 空調能力不足発生時間(冷房)昼,夜, 空調能力不足発生時間(暖房)昼,夜, 加湿負荷発生時間昼,夜")
                         For i = 1 To 12
-                            STRX = CStr(i)
+                            STRX = i
                             For NA = 1 To 10
                                 STRX = STRX & "," & MSUM(0, 0, NA, i, NKK) & "," & MSUM(0, 1, NA, i, NKK)
                             Next
@@ -1451,7 +1451,7 @@ NEXT_DY:
             End If
 
             For NKK = 1 To KCNT
-                Kdaisu(NKK) = CInt(PDAT(60, NKK))
+                Kdaisu(NKK) = PDAT(60, NKK)
                 If PDAT(0, NKK) = NNCX Then
                     For MO = 1 To 12
                         For DY = 1 To 31
