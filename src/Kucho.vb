@@ -403,7 +403,7 @@ Module Kucho
                                     NN = DateDiff(DateInterval.Day, DateValue(NEN & "/" & KIKAN(j, i, NNNCH)), DateValue(NEN & "/" & KIKAN(j + 1, i, NNNCH)))
                                     For k = 0 To NN
                                         MO = Month(DateAdd(DateInterval.Day, k, DateValue(NEN & "/" & KIKAN(j, i, NNNCH))))
-                                        DY = Microsoft.VisualBasic.DateAndTime.Day(DateAdd(DateInterval.Day, k, DateValue(NEN & "/" & KIKAN(j, i, NNNCH))))
+                                        DY = Day(DateAdd(DateInterval.Day, k, DateValue(NEN & "/" & KIKAN(j, i, NNNCH))))
                                         TBS(0, 0, DY, MO, NNNCH) = i
                                     Next
                                 Else
@@ -415,7 +415,7 @@ Module Kucho
                                         NN = DateDiff(DateInterval.Day, DateValue(Y & "/" & KIKAN(j, i, NNNCH)), DateValue(Y2 & "/" & KIKAN(j + 1, i, NNNCH)))
                                         For k = 0 To NN
                                             MO = Month(DateAdd(DateInterval.Day, k, DateValue(Y & "/" & KIKAN(j, i, NNNCH))))
-                                            DY = Microsoft.VisualBasic.DateAndTime.Day(DateAdd(DateInterval.Day, k, DateValue(Y & "/" & KIKAN(j, i, NNNCH))))
+                                            DY = Day(DateAdd(DateInterval.Day, k, DateValue(Y & "/" & KIKAN(j, i, NNNCH))))
                                             TBS(0, 0, DY, MO, NNNCH) = i
                                         Next
                                     Else
@@ -426,13 +426,13 @@ Module Kucho
                                         NN = DateDiff(DateInterval.Day, DateValue(Y & "/" & KIKAN(j, i, NNNCH)), DateValue(Y & "/3/31"))
                                         For k = 0 To NN
                                             MO = Month(DateAdd(DateInterval.Day, k, DateValue(Y & "/" & KIKAN(j, i, NNNCH))))
-                                            DY = Microsoft.VisualBasic.DateAndTime.Day(DateAdd(DateInterval.Day, k, DateValue(Y & "/" & KIKAN(j, i, NNNCH))))
+                                            DY = Day(DateAdd(DateInterval.Day, k, DateValue(Y & "/" & KIKAN(j, i, NNNCH))))
                                             TBS(0, 0, DY, MO, NNNCH) = i
                                         Next
                                         NN = DateDiff(DateInterval.Day, DateValue(Y2 & "/4/1"), DateValue(Y2 & "/" & KIKAN(j + 1, i, NNNCH)))
                                         For k = 0 To NN
                                             MO = Month(DateAdd(DateInterval.Day, k, DateValue(Y2 & "/4/1")))
-                                            DY = Microsoft.VisualBasic.DateAndTime.Day(DateAdd(DateInterval.Day, k, DateValue(Y2 & "/4/1")))
+                                            DY = Day(DateAdd(DateInterval.Day, k, DateValue(Y2 & "/4/1")))
                                             TBS(0, 0, DY, MO, NNNCH) = i
                                         Next
                                     End If
@@ -444,7 +444,7 @@ Module Kucho
                                 NN = DateDiff(DateInterval.Day, DateValue(NEN & "/" & KIKAN(j, i, NNNCH)), DateValue(NEN & "/12/31"))
                                 For k = 0 To NN
                                     MO = Month(DateAdd(DateInterval.Day, k, DateValue(NEN & "/" & KIKAN(j, i, NNNCH))))
-                                    DY = Microsoft.VisualBasic.DateAndTime.Day(DateAdd(DateInterval.Day, k, DateValue(NEN & "/" & KIKAN(j, i, NNNCH))))
+                                    DY = Day(DateAdd(DateInterval.Day, k, DateValue(NEN & "/" & KIKAN(j, i, NNNCH))))
                                     TBS(0, 0, DY, MO, NNNCH) = i
                                 Next
                                 If Yflg = 0 Then
@@ -455,7 +455,7 @@ Module Kucho
                                 NN = DateDiff(DateInterval.Day, DateValue(Y & "/1/1"), DateValue(Y & "/" & KIKAN(j + 1, i, NNNCH)))
                                 For k = 0 To NN
                                     MO = Month(DateAdd(DateInterval.Day, k, DateValue(Y & "/1/1")))
-                                    DY = Microsoft.VisualBasic.DateAndTime.Day(DateAdd(DateInterval.Day, k, DateValue(Y & "/1/1")))
+                                    DY = Day(DateAdd(DateInterval.Day, k, DateValue(Y & "/1/1")))
                                     TBS(0, 0, DY, MO, NNNCH) = i
                                 Next
                             End If
