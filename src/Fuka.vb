@@ -63,8 +63,8 @@ Module Fuka
         End If
 
         ' The reads below must follow the file layout line for line, and one missing line shifts
-        ' every later value. Val turns a blank or non-numeric line into 0, while CInt on the CONT
-        ' value throws.
+        ' every later value. Val turns a blank or non-numeric line into 0, while the CONT value,
+        ' read without Val, throws.
         SR1 = New System.IO.StreamReader(ProjectPath & "Cal_Fuka_" & CaseNo & ".dat", System.Text.Encoding.GetEncoding("Shift-JIS"))
 
         '-----------------
@@ -88,7 +88,7 @@ Module Fuka
 
             For j = 1 To NROOM
                 ROOM(j, i) = SR1.ReadLine
-                CONT(j, i) = CInt(SR1.ReadLine)
+                CONT(j, i) = SR1.ReadLine
 
                 For k = 1 To 3
                     For kk = 1 To 4
@@ -102,8 +102,7 @@ Module Fuka
                     For kk = 1 To 2
                         ' The second value is a percentage, so 50 becomes 0.5 before being
                         ' combined with the ZKSTP value of the same kk.
-                        DSC1 = CStr(Val(SR1.ReadLine))
-                        ZKSTQ(kk, k, j, i) = AirCond.GetPsychrometricValue("XDR", ZKSTP(kk, k, j, i), Val(DSC1) / 100)
+                        ZKSTQ(kk, k, j, i) = AirCond.GetPsychrometricValue("XDR", ZKSTP(kk, k, j, i), Val(SR1.ReadLine) / 100)
                     Next kk
                 Next k
 
