@@ -46,8 +46,8 @@ Module Netugen
         ' One value per line, read by position: patterns of 10 lines, systems of 21 and units of
         ' 100. Every line is kept as text so the file can be written back as it was read.
         SR1 = New System.IO.StreamReader(ProjectPath & "Cal_Netugen_" & CaseNo & ".dat", System.Text.Encoding.GetEncoding("Shift-JIS"))
-        NTMP = CInt(Val(SR1.ReadLine))
-        NBLK = CInt(Val(SR1.ReadLine))
+        NTMP = Val(SR1.ReadLine)
+        NBLK = Val(SR1.ReadLine)
         ReDim TMPL(10, NBLK), TMPD(10, NBLK)
         For i = 1 To NBLK
             For j = 1 To 10
@@ -55,14 +55,14 @@ Module Netugen
                 TMPD(j, i) = Val(TMPL(j, i))
             Next
         Next
-        CHCNT = CInt(Val(SR1.ReadLine))
+        CHCNT = Val(SR1.ReadLine)
         ReDim SYSL(21, CHCNT)
         For i = 1 To CHCNT
             For j = 1 To 21
                 SYSL(j, i) = SR1.ReadLine
             Next
         Next
-        LCNT = CInt(Val(SR1.ReadLine))
+        LCNT = Val(SR1.ReadLine)
         ReDim UNTL(100, LCNT), DX(100, LCNT), NCHR(LCNT)
         For i = 1 To LCNT
             For j = 1 To 100
@@ -89,7 +89,7 @@ Module Netugen
             Commadata1(SYSL(2, n))
             For j = 1 To DCNT
                 KLST(0, n) += 1
-                KLST(KLST(0, n), n) = CInt(Val(DATA(j)))
+                KLST(KLST(0, n), n) = Val(DATA(j))
             Next
             For ICH = 0 To 1
                 Commadata1(SYSL(4 + ICH, n))
@@ -195,7 +195,7 @@ Module Netugen
                                 Q = Kucho.Fmin(QR, CAP)
                                 XXQ = Q / CAP
                                 ICHAR = NCHR(u)
-                                f = CInt(DX(12 + ICH * 20, u))
+                                f = DX(12 + ICH * 20, u)
                                 EN(0, f) += Q * DX(13 + ICH * 20, u) * MachineEfficiency.機器効率(ICHAR, QCOD(ICH), h, d, m)
                                 EN(1, 1) += Q * DX(14 + ICH * 20, u) * MachineEfficiency.機器効率(ICHAR, PCOD(ICH), h, d, m)
                                 QR -= Q
@@ -275,9 +275,9 @@ Module Netugen
             Next
             SW1.WriteLine(LCNT)
             For i = 1 To LCNT
-                UNTL(5, i) = CStr(DX(5, i))
-                UNTL(11, i) = CStr(DX(11, i))
-                UNTL(31, i) = CStr(DX(31, i))
+                UNTL(5, i) = DX(5, i)
+                UNTL(11, i) = DX(11, i)
+                UNTL(31, i) = DX(31, i)
                 For j = 1 To 100
                     SW1.WriteLine(UNTL(j, i))
                 Next
