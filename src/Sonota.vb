@@ -82,7 +82,7 @@ Module Sonota
             If DT Mod 10 = 0 Then
                 Form1.Visible = True
                 Form1.Text = "照明コンセント計算　[Cal_ESUM]"
-                Form1.TextBox1.Text = CaseNam & " 照明コンセントエネルギー使用量計算中... " & CStr(DT)
+                Form1.TextBox1.Text = CaseNam & " 照明コンセントエネルギー使用量計算中... " & DT
                 System.Windows.Forms.Application.DoEvents()
                 If Canceled Then
                     Quit_ESUM()
@@ -293,7 +293,7 @@ Module Sonota
 L0:
         SR1.Close()
         SW2 = New System.IO.StreamWriter(HerePath & "Err_Sonota.txt", True, System.Text.Encoding.GetEncoding("Shift-JIS"))
-        SW2.WriteLine(CaseNam & " 照明ｺﾝｾﾝﾄ,照明コンセント計算" & ",Cal_ESUM Visual Basic 実行エラーNo." & CStr(Err.Number) & " " & Err.Description & ",0,0")
+        SW2.WriteLine(CaseNam & " 照明ｺﾝｾﾝﾄ,照明コンセント計算" & ",Cal_ESUM Visual Basic 実行エラーNo." & Err.Number & " " & Err.Description & ",0,0")
         SW2.Close()
         ERflg = 1
     End Sub
@@ -321,18 +321,18 @@ L0:
         For I = 0 To 4
             S = Val(LGT(I * 2, WF))
             If Int(S) <> S Then
-                SF = CInt(Int(S))
+                SF = Int(S)
                 SX = S - Int(S)
             Else
-                SF = CInt(S)
+                SF = S
                 SX = 0
             End If
             E = Val(LGT(I * 2 + 2, WF))
             If Int(E) <> E Then
-                EF = CInt(Int(E))
+                EF = Int(E)
                 EX = E - Int(E)
             Else
-                EF = CInt(E)
+                EF = E
                 EX = 0
             End If
             For J = SF + 1 To EF
@@ -356,18 +356,18 @@ L0:
         For I = 0 To 4
             S = Val(CON1(I * 2, WF))
             If Int(S) <> S Then
-                SF = CInt(Int(S))
+                SF = Int(S)
                 SX = S - Int(S)
             Else
-                SF = CInt(S)
+                SF = S
                 SX = 0
             End If
             E = Val(CON1(I * 2 + 2, WF))
             If Int(E) <> E Then
-                EF = CInt(Int(E))
+                EF = Int(E)
                 EX = E - Int(E)
             Else
-                EF = CInt(E)
+                EF = E
                 EX = 0
             End If
             For J = SF + 1 To EF
@@ -387,18 +387,18 @@ L0:
         For I = 0 To 4
             S = Val(CON2(I * 2, WF))
             If Int(S) <> S Then
-                SF = CInt(Int(S))
+                SF = Int(S)
                 SX = S - Int(S)
             Else
-                SF = CInt(S)
+                SF = S
                 SX = 0
             End If
             E = Val(CON2(I * 2 + 2, WF))
             If Int(E) <> E Then
-                EF = CInt(Int(E))
+                EF = Int(E)
                 EX = E - Int(E)
             Else
-                EF = CInt(E)
+                EF = E
                 EX = 0
             End If
             For J = SF + 1 To EF
@@ -462,7 +462,7 @@ L0:
             If DT Mod 10 = 0 Then
                 Form1.Visible = True
                 Form1.Text = "換気計算　[Cal_ESUM]"
-                Form1.TextBox1.Text = CaseNam & " 換気エネルギー使用量計算中... " & CStr(DT)
+                Form1.TextBox1.Text = CaseNam & " 換気エネルギー使用量計算中... " & DT
                 System.Windows.Forms.Application.DoEvents()
                 If Canceled Then
                     Quit_ESUM()
@@ -513,18 +513,18 @@ L0:
                         WF = 1
                         ST = HRT(1)
                         If Int(ST) <> ST Then
-                            S = CInt(Int(ST))
+                            S = Int(ST)
                             SX = ST - Int(ST)
                         Else
-                            S = CInt(ST)
+                            S = ST
                             SX = 0
                         End If
                         ET = HRT(2)
                         If Int(ET) <> ET Then
-                            E = CInt(Int(ET))
+                            E = Int(ET)
                             EX = ET - Int(ET)
                         Else
-                            E = CInt(ET)
+                            E = ET
                             EX = 0
                         End If
 
@@ -558,18 +558,18 @@ L0:
                         WF = 2
                         ST = HRT(1)
                         If Int(ST) <> ST Then
-                            S = CInt(Int(ST))
+                            S = Int(ST)
                             SX = ST - Int(ST)
                         Else
-                            S = CInt(ST)
+                            S = ST
                             SX = 0
                         End If
                         ET = HRT(3)
                         If Int(ET) <> ET Then
-                            E = CInt(Int(ET))
+                            E = Int(ET)
                             EX = ET - Int(ET)
                         Else
-                            E = CInt(ET)
+                            E = ET
                             EX = 0
                         End If
 
@@ -654,7 +654,7 @@ L0:
 L0:
         SR1.Close()
         SW2 = New System.IO.StreamWriter(HerePath & "Err_Sonota.txt", True, System.Text.Encoding.GetEncoding("Shift-JIS"))
-        SW2.WriteLine(CaseNam & " 換気,換気計算" & ",Cal_ESUM Visual Basic 実行エラーNo." & CStr(Err.Number) & " " & Err.Description & ",0,0")
+        SW2.WriteLine(CaseNam & " 換気,換気計算" & ",Cal_ESUM Visual Basic 実行エラーNo." & Err.Number & " " & Err.Description & ",0,0")
         SW2.Close()
         ERflg = 1
     End Sub
@@ -740,7 +740,7 @@ L0:
             If DT Mod 10 = 0 Then
                 Form1.Visible = True
                 Form1.Text = "給湯計算　[Cal_ESUM]"
-                Form1.TextBox1.Text = CaseNam & " 給湯エネルギー使用量計算中... " & CStr(DT)
+                Form1.TextBox1.Text = CaseNam & " 給湯エネルギー使用量計算中... " & DT
                 System.Windows.Forms.Application.DoEvents()
                 If Canceled Then
                     Quit_ESUM()
@@ -1104,7 +1104,7 @@ L0:
 L73:
         SR1.Close()
         SW2 = New System.IO.StreamWriter(HerePath & "Err_Sonota.txt", True, System.Text.Encoding.GetEncoding("Shift-JIS"))
-        SW2.WriteLine(CaseNam & " 給湯,給湯計算" & ",Cal_ESUM Visual Basic 実行エラーNo." & CStr(Err.Number) & " " & Err.Description & ",0,0")
+        SW2.WriteLine(CaseNam & " 給湯,給湯計算" & ",Cal_ESUM Visual Basic 実行エラーNo." & Err.Number & " " & Err.Description & ",0,0")
         SW2.Close()
         ERflg = 1
     End Sub
@@ -1188,7 +1188,7 @@ L73:
             If DT Mod 10 = 0 Then
                 Form1.Visible = True
                 Form1.Text = "調理計算　[Cal_ESUM]"
-                Form1.TextBox1.Text = CaseNam & " 調理エネルギー使用量計算中... " & CStr(DT)
+                Form1.TextBox1.Text = CaseNam & " 調理エネルギー使用量計算中... " & DT
                 System.Windows.Forms.Application.DoEvents()
                 If Canceled Then
                     Quit_ESUM()
@@ -1283,7 +1283,7 @@ L73:
 
                     ' Left("1211", 2) is "12", so ITM is always 4 in this branch and the
                     ' coefficient sets at index 4 are used.
-                    ITM = CInt(Val(Left(KKO, 2)) - 8)
+                    ITM = Val(Left(KKO, 2)) - 8
                     ETM = GASR(ITM)
 
                     EQ(1) = COFS(1) * GS(ITM)
@@ -1312,7 +1312,7 @@ L73:
                         M = Cal_Month(M2)
                         ' NDY is the number of code-2 days to use, rounded half up. Example: 20
                         ' code-2 days and SKD = 0.8 give 16.
-                        NDY = CInt(Int(MD(1, M2) * SKD(M2) + 0.5))
+                        NDY = Int(MD(1, M2) * SKD(M2) + 0.5)
                         ' Where M is 1, 4 or 9, days are scanned last to first, so the NDY counted
                         ' days are the month's last code-2 days. In all other months they are the
                         ' first.
@@ -1494,7 +1494,7 @@ L73:
 L33:
         SR1.Close()
         SW2 = New System.IO.StreamWriter(HerePath & "Err_Sonota.txt", True, System.Text.Encoding.GetEncoding("Shift-JIS"))
-        SW2.WriteLine(CaseNam & " 調理,調理計算" & ",Cal_ESUM Visual Basic 実行エラーNo." & CStr(Err.Number) & " " & Err.Description & ",0,0")
+        SW2.WriteLine(CaseNam & " 調理,調理計算" & ",Cal_ESUM Visual Basic 実行エラーNo." & Err.Number & " " & Err.Description & ",0,0")
         SW2.Close()
         ERflg = 1
     End Sub
@@ -1504,7 +1504,6 @@ L33:
     ''' M.
     ''' </summary>
     Public Sub 冷凍冷蔵計算()
-        Dim R As Integer = NEN
 
         If DBF < 2 Then
             On Error GoTo L0
@@ -1546,7 +1545,7 @@ L33:
             If DT Mod 10 = 0 Then
                 Form1.Visible = True
                 Form1.Text = "その他計算　[Cal_ESUM]"
-                Form1.TextBox1.Text = CaseNam & " 冷凍冷蔵エネルギー使用量計算中... " & CStr(DT)
+                Form1.TextBox1.Text = CaseNam & " 冷凍冷蔵エネルギー使用量計算中... " & DT
                 System.Windows.Forms.Application.DoEvents()
                 If Canceled Then
                     Quit_ESUM()
@@ -1606,36 +1605,36 @@ L33:
                             If Yflg = 0 Then
                                 ' Only each date's month is recorded, so the year used matters
                                 ' only for how many days February has.
-                                SEN = DateDiff("d", DateValue(CStr(R) & "/" & REIZ(IKE, M2)), DateValue(CStr(R) & "/" & REIZ(IKE + 1, M2)))
+                                SEN = DateDiff("d", DateValue(NEN & "/" & REIZ(IKE, M2)), DateValue(NEN & "/" & REIZ(IKE + 1, M2)))
                                 For J = 0 To SEN
-                                    EST = Month(DateAdd("d", J, DateValue(CStr(R) & "/" & REIZ(IKE, M2))))
+                                    EST = Month(DateAdd("d", J, DateValue(NEN & "/" & REIZ(IKE, M2))))
                                     KE(M2, EST) = KE(M2, EST) + 1
                                 Next
                             Else
                                 ' With Yflg set, January to March dates belong to the following
                                 ' year.
                                 If Month(CDate(REIZ(IKE, M2))) <= 3 Then
-                                    SY = R + 1
+                                    SY = NEN + 1
                                 Else
-                                    SY = R
+                                    SY = NEN
                                 End If
 
                                 If Month(CDate(REIZ(IKE + 1, M2))) <= 3 Then
-                                    KTM = R + 1
+                                    KTM = NEN + 1
                                 Else
-                                    KTM = R
+                                    KTM = NEN
                                 End If
                                 If SY <= KTM Then
-                                    SEN = DateDiff("d", DateValue(CStr(SY) & "/" & REIZ(IKE, M2)), DateValue(CStr(KTM) & "/" & REIZ(IKE + 1, M2)))
+                                    SEN = DateDiff("d", DateValue(SY & "/" & REIZ(IKE, M2)), DateValue(KTM & "/" & REIZ(IKE + 1, M2)))
                                     For J = 0 To SEN
-                                        EST = Month(DateAdd("d", J, DateValue(CStr(SY) & "/" & REIZ(IKE, M2))))
+                                        EST = Month(DateAdd("d", J, DateValue(SY & "/" & REIZ(IKE, M2))))
                                         KE(M2, EST) = KE(M2, EST) + 1
                                     Next
                                 Else
                                     ' The start falls in January to March and the end in April or
                                     ' later, so the period is counted as start to 31 March plus 1
                                     ' April to end. Example: 2/1 to 5/31 counts February to May.
-                                    SEN = DateDiff("d", DateValue(CStr(SY) & "/" & REIZ(IKE, M2)), DateValue(SY & "/3/31"))
+                                    SEN = DateDiff("d", DateValue(SY & "/" & REIZ(IKE, M2)), DateValue(SY & "/3/31"))
                                     For J = 0 To SEN
                                         EST = Month(DateAdd("d", J, DateValue(SY & "/" & REIZ(IKE, M2))))
                                         KE(M2, EST) = KE(M2, EST) + 1
@@ -1648,16 +1647,16 @@ L33:
                                 End If
                             End If
                         Else
-                            SEN = DateDiff("d", DateValue(CStr(R) & "/" & REIZ(IKE, M2)), DateValue(R & "/12/31"))
+                            SEN = DateDiff("d", DateValue(NEN & "/" & REIZ(IKE, M2)), DateValue(NEN & "/12/31"))
                             For J = 0 To SEN
-                                EST = Month(DateAdd("d", J, DateValue(CStr(R) & "/" & REIZ(IKE, M2))))
+                                EST = Month(DateAdd("d", J, DateValue(NEN & "/" & REIZ(IKE, M2))))
                                 KE(M2, EST) = KE(M2, EST) + 1
                             Next
 
                             If Yflg = 0 Then
-                                SY = R
+                                SY = NEN
                             Else
-                                SY = R + 1
+                                SY = NEN + 1
                             End If
 
                             ' The wrapped part from 1 January to the end date.
@@ -1731,7 +1730,7 @@ L33:
 L0:
         SR1.Close()
         SW2 = New System.IO.StreamWriter(HerePath & "Err_Sonota.txt", True, System.Text.Encoding.GetEncoding("Shift-JIS"))
-        SW2.WriteLine(CaseNam & " 冷凍冷蔵,冷凍冷蔵計算" & ",Cal_ESUM Visual Basic 実行エラーNo." & CStr(Err.Number) & " " & Err.Description & ",0,0")
+        SW2.WriteLine(CaseNam & " 冷凍冷蔵,冷凍冷蔵計算" & ",Cal_ESUM Visual Basic 実行エラーNo." & Err.Number & " " & Err.Description & ",0,0")
         SW2.Close()
         ERflg = 1
     End Sub
@@ -1801,17 +1800,17 @@ L0:
             Next
 
             If Int(SR) <> SR Then
-                SS = CInt(Int(SR))
+                SS = Int(SR)
                 SX = SR - Int(SR)
             Else
-                SS = CInt(SR)
+                SS = SR
                 SX = 0
             End If
             If Int(RTM) <> RTM Then
-                SE = CInt(Int(RTM))
+                SE = Int(RTM)
                 SY = RTM - Int(RTM)
             Else
-                SE = CInt(RTM)
+                SE = RTM
                 SY = 0
             End If
             ' JTL sums only the hours inside SR..RTM. The first hour is scaled by 1 − SX and the
@@ -1916,7 +1915,7 @@ L0:
 L0:
         SR1.Close()
         SW2 = New System.IO.StreamWriter(HerePath & "Err_Sonota.txt", True, System.Text.Encoding.GetEncoding("Shift-JIS"))
-        SW2.WriteLine(CaseNam & " 昇降機,昇降機計算" & ",Cal_ESUM Visual Basic 実行エラーNo." & CStr(Err.Number) & " " & Err.Description & ",0,0")
+        SW2.WriteLine(CaseNam & " 昇降機,昇降機計算" & ",Cal_ESUM Visual Basic 実行エラーNo." & Err.Number & " " & Err.Description & ",0,0")
         SW2.Close()
         ERflg = 1
     End Sub
@@ -2014,7 +2013,7 @@ L0:
 L0:
         SR1.Close()
         SW2 = New System.IO.StreamWriter(HerePath & "Err_Sonota.txt", True, System.Text.Encoding.GetEncoding("Shift-JIS"))
-        SW2.WriteLine(CaseNam & " 給排水,給排水計算" & ",Cal_ESUM Visual Basic 実行エラーNo." & CStr(Err.Number) & " " & Err.Description & ",0,0")
+        SW2.WriteLine(CaseNam & " 給排水,給排水計算" & ",Cal_ESUM Visual Basic 実行エラーNo." & Err.Number & " " & Err.Description & ",0,0")
         SW2.Close()
         ERflg = 1
     End Sub
@@ -2119,7 +2118,7 @@ L0:
 L0:
         SR1.Close()
         SW2 = New System.IO.StreamWriter(HerePath & "Err_Sonota.txt", True, System.Text.Encoding.GetEncoding("Shift-JIS"))
-        SW2.WriteLine(CaseNam & " 自動販売機,自動販売機計算" & ",Cal_ESUM Visual Basic 実行エラーNo." & CStr(Err.Number) & " " & Err.Description & ",0,0")
+        SW2.WriteLine(CaseNam & " 自動販売機,自動販売機計算" & ",Cal_ESUM Visual Basic 実行エラーNo." & Err.Number & " " & Err.Description & ",0,0")
         SW2.Close()
         ERflg = 1
     End Sub
@@ -2206,7 +2205,7 @@ L0:
 L0:
         SR1.Close()
         SW2 = New System.IO.StreamWriter(HerePath & "Err_Sonota.txt", True, System.Text.Encoding.GetEncoding("Shift-JIS"))
-        SW2.WriteLine(CaseNam & " トランス損失,トランス損失計算" & ",Cal_ESUM Visual Basic 実行エラーNo." & CStr(Err.Number) & " " & Err.Description & ",0,0")
+        SW2.WriteLine(CaseNam & " トランス損失,トランス損失計算" & ",Cal_ESUM Visual Basic 実行エラーNo." & Err.Number & " " & Err.Description & ",0,0")
         SW2.Close()
         ERflg = 1
     End Sub
@@ -2235,9 +2234,9 @@ L0:
                     ' Each line is the day count followed by one code per day. It needs at least
                     ' that many fields, and the day count must not exceed 31.
                     Dim cols As String() = SR3.ReadLine.Split(","c)
-                    MD(0, M2) = CInt(Val(cols(0)))
+                    MD(0, M2) = Val(cols(0))
                     For DD = 1 To MD(0, M2)
-                        WW(DD, M2) = CInt(Val(cols(DD)))
+                        WW(DD, M2) = Val(cols(DD))
                         If WW(DD, M2) = 2 Then
                             MD(1, M2) = MD(1, M2) + 1
                             MD(1, 0) = MD(1, 0) + 1
@@ -2262,9 +2261,9 @@ L0:
                     Else
                         By = M2 - 3
                         Dim cols As String() = SR3.ReadLine.Split(","c)
-                        MD(0, By) = CInt(Val(cols(0)))
+                        MD(0, By) = Val(cols(0))
                         For DD = 1 To MD(0, By)
-                            WW(DD, By) = CInt(Val(cols(DD)))
+                            WW(DD, By) = Val(cols(DD))
                             If WW(DD, By) = 2 Then
                                 MD(1, By) = MD(1, By) + 1
                                 MD(1, 0) = MD(1, 0) + 1
