@@ -256,7 +256,7 @@ ERR_PATCH:
         ' This handler is active only when DBF is below 2; otherwise errors leave the sub. The log
         ' is appended to, not overwritten.
         SW2 = New System.IO.StreamWriter(HerePath & "Err_Syukei.txt", True, System.Text.Encoding.GetEncoding("Shift-JIS"))
-        SW2.WriteLine("集計," & "エネルギー使用量集計," & "Cal_ESUM Visual Basic 実行エラーNo." & Err().Number & " " & Err().Description & ",0,0")
+        SW2.WriteLine("集計," & "エネルギー使用量集計," & "Cal_ESUM Visual Basic 実行エラーNo." & Err.Number & " " & Err.Description & ",0,0")
         SW2.Close()
         ERflg = 1
 
