@@ -7,7 +7,6 @@ Module MachineEfficiency
 
         '**既定の設定
         Dim BFF As String           '読込みバッファ
-        Dim cnt As Integer
         Dim LLL As Integer          '燃料指定数(1～2)
         Dim III As Integer          '運転パターン(1～10)
         Dim KKK As Integer          '域(1～21)
@@ -118,7 +117,7 @@ Module MachineEfficiency
         Dim FFF As Integer
         Dim FNUM As Integer
 
-        Dim cnt, CNT2, CNT3 As Integer                  'ただろカウント, 比例定数カウント
+        Dim cnt, CNT2 As Integer                  'ただろカウント, 比例定数カウント
         Dim PPP, SSS As Double
         '画面から指定された機器効率比率による原単位、比例定数の１次元テーブル
         Dim QT(21) As Double                        '機器効率比による比例定数計算ノート

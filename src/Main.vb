@@ -177,8 +177,7 @@ Module Main
         KW = Val(SR1.ReadLine)       '---単位換算用---
         MJ = Val(SR1.ReadLine)
         KG = Val(SR1.ReadLine)
-        Buff = SR1.ReadLine
-        GAS(1) = Val(Buff) '---Ｋ1（A重油）--
+        GAS(1) = Val(SR1.ReadLine)      '---Ｋ1（A重油）--
         OIL(1) = Val(SR1.ReadLine)      '---Ｋ２（灯油）---
         DHC = Val(SR1.ReadLine)         '---ＤＨＣＰ換算---
         ELE_A = Val(SR1.ReadLine)       '---一次エネ換算---
@@ -662,7 +661,7 @@ L0:
         '------カンマ区切りデータをDATA(n)に代入。DCNT--> 代入された数---------
         'Buffに入力された内容
         'B200,O7,03,19,2000,1,2,0,0,0,4,1,1,1,社事務所＠＠＠,1,0,
-        Dim I, P, M As Integer
+        Dim I, P As Integer
         DCNT = 0
         ReDim DATA(0)
         P = 1
