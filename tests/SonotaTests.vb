@@ -87,7 +87,7 @@ Public Class SonotaTests
         Eq(0.125, CHO_R(1, 11, 1, 3, 2)) : Eq(1.065, CHO_R(1, 13, 2, 3, 2)) : Eq(30, Tot(CHO_R, 1, 3, 1))
     End Sub
 
-    ' Issue 5: the periods are dated in NEN (2023, a February of 28 days). Record 1 (unit 1): 120 a
+    ' The periods are dated in NEN (2023, a February of 28 days). Record 1 (unit 1): 120 a
     ' month x (1 + 0.05 x (day-weighted REYS - 23)), 0.9 in January, 0.95 in February (14 days at
     ' 21, 14 at 23), 1.05 in June, 1.1 in July, spread evenly over 24 hours. Record 2 (unit 2, one
     ' period all year at 23): 10 x REG 2 x SKD (3 in January) over hours 9-18.
